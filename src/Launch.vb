@@ -203,5 +203,7 @@ Public Class Launch
     End Sub
 
     Private Shared Function SimulateConnection() As BExSAPConnection
+        CommunicationFactory.SAPConnection = New BExSAPConnection
+        Return CommunicationFactory.SAPConnection
     End Function
 End Class
