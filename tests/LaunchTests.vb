@@ -17,7 +17,7 @@ Public Class LaunchTests
         Dim fnTrace = Function() String.Concat(Directory.GetFiles(mstrBEx & "Trace", "*.trc").Select(AddressOf File.ReadAllText))
         Dim objProcess As Process = Process.Start("env", "HOME=" & mstrHome & " " & strVariable & "=" & mstrHome & "/sys mono " & GetType(Launch).Assembly.Location)
         For intTry As Integer = 1 To 100
-            If objProcess.WaitForExit(100) OrElse fnTrace().Contains("Post Init Settings") OrElse fnTrace().Contains("Message:") Then Exit For
+            If objProcess.WaitForExit(100) OrElse Text.RegularExpressions.Regex.IsMatch(fnTrace(), "Post Init Settings|Message:") Then Exit For
         Next
         If Not objProcess.HasExited Then objProcess.Kill()
         Return fnTrace()
