@@ -129,6 +129,7 @@ Public Class Launch
             Select Case CommunicationFactory.SAPConnection.B4HanaWadMode
                 Case BExSAPConnection.B4HanaWadModeValues.NotOperative
                     Message.MsgBox(WADR3Text.WADText("X68", "Application will be terminated as it is not supported in B4H mode."), MsgBoxStyle.Critical, Nothing)
+                    CommunicationFactory.LogOff()
                     Exit Sub
                 Case BExSAPConnection.B4HanaWadModeValues.LimitedFunctionality
                     Message.MsgBox(WADR3Text.WADText("X69", "You are in B4HMode with limited functionality."), MsgBoxStyle.Information, Nothing)
@@ -166,9 +167,9 @@ Public Class Launch
             Log.Push("Post Init Settings")
 
         Catch ex As Exception
-            ' Startup exceptions are only traced, and execution still proceeds to the window
-            ' block below.
+            ' Startup exceptions are traced; one before the main window exists escapes to the handlers.
             Log.Trace.Exception(ex, "startup")
+            If frmMain Is Nothing Then Throw
         End Try
 
         'Execute App
