@@ -44,7 +44,6 @@ Public Class Launch
 
 
         Dim frmMain As WADfrmMainWindow
-        Dim blnLaunchOK As Boolean
         Dim myAssembly As Assembly
         Dim myFileVersionInfo As FileVersionInfo
 
@@ -158,7 +157,7 @@ Public Class Launch
             End If
 
             'Trace init
-            Dim s As String = BExTrace.GetTraceFileName
+            BExTrace.GetTraceFileName()
 
             If PubSettings.AppSettings.CleanUpTrace Then BExFileServices.CleanUpTraceDirectory()
 
